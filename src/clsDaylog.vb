@@ -315,6 +315,9 @@ Public Class clsDayLog
         Catch ex As NotSupportedException
             Trace.WriteLine("Daylog:  EXCEPTION when opening log file for writing  - " & sFileNamePath)
             Trace.WriteLine("         EXCEPTION:  " & ex.Message)
+        Catch ex As UnauthorizedAccessException
+            Trace.WriteLine("Daylog:  EXCEPTION when opening log file for writing  - " & sFileNamePath)
+            Trace.WriteLine("         EXCEPTION:  " & ex.Message)
         End Try
         Return False
     End Function
@@ -414,6 +417,8 @@ Public Class clsDayLog
                 CloseFile()
             End If
         Finally
+            ' A failed write leaves the file open; closing it here releases the handle.
+            CloseFile()
             Monitor.Exit(Me)
         End Try
     End Sub

@@ -150,7 +150,7 @@ Public Class DayLogTests
     End Sub
 
     <Fact>
-    Public Sub FilePath_MissingFolderWritesNothing_TrailingSeparatorDropped()
+    Public Sub FilePath_MissingFolderOrDeniedFileWritesNothing_TrailingSeparatorDropped()
         Dim dir As String = NewFolder()
         Dim missing As String = Path.Combine(dir, "missing")
         Using log As New clsDayLog()
@@ -160,6 +160,13 @@ Public Class DayLogTests
         End Using
         Assert.False(Directory.Exists(missing))
         Assert.Empty(Directory.GetFileSystemEntries(dir))
+        ' A folder in place of the day file denies access to it, even to root.
+        Directory.CreateDirectory(Path.Combine(dir, "App_" & Stamp(0) & ".LOG"))
+        Using log As New clsDayLog()
+            log.FilePath = dir
+            log.NameBody = "App"
+            log.WriteLine("denied")
+        End Using
     End Sub
 
     <Fact>
