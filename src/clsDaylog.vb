@@ -172,8 +172,6 @@ Public Class clsDayLog
 
     '  Deduces the logfile name based on the Logname base & date etc.
     Private Function CatenateLogfileName() As String
-        Dim sDayNow As String = DateTime.Today.ToString(
-            "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
         CatenateLogfileName = Me.m_sLogDir & Path.DirectorySeparatorChar & GenerateLogFileName(m_sLogNameBody)
     End Function
 
@@ -210,7 +208,7 @@ Public Class clsDayLog
                     If Not (Me.m_oStreamWriter Is Nothing) Then
                         If OpenFileForWriting(Me.m_sLogFilePathName, FileMode.Append) Then
                             m_oStreamWriter.WriteLine(DateTime.Now.TimeOfDay.ToString() & " --  Deleting old log " &
-                                                      fileInf.FullName.ToString)
+                                                      fileInf.FullName)
                             CloseFile()
                         End If
                         ' Marking today as written stops WriteLine from treating the day as
