@@ -197,7 +197,7 @@ Public Class clsDayLog
             ' Year, two-digit month and two-digit day form the same yyyyMMdd stamp as the file
             ' names, so an ordinal string comparison gives chronological order.
             Dim sSearchFor As String = sYear & sMonth & sDay
-            Dim sSearchStr As String = m_sLogNameBody & "_????????.LOG"
+            Dim sSearchStr As String = m_sLogNameBody & "_????????" & LOG_FILE_EXTENSION
             Dim dirStats As New DirectoryInfo(m_sLogDir)
 
             For Each fileInf As IO.FileInfo In dirStats.GetFiles(sSearchStr, SearchOption.TopDirectoryOnly)
@@ -453,8 +453,8 @@ Public Class clsDayLog
         m_oStreamWriter.WriteLine()
     End Sub
 
-    Const ENVVAR_TEMP As String = ("TEMP")
-    Const ENVVAR_TMP As String = ("TMP")
-    Const LOG_FILE_EXTENSION As String = (".LOG")
+    Const ENVVAR_TEMP As String = "TEMP"
+    Const ENVVAR_TMP As String = "TMP"
+    Const LOG_FILE_EXTENSION As String = ".LOG"
 
 End Class
