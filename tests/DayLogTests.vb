@@ -27,7 +27,7 @@ Public Class DayLogTests
     End Function
 
     <Fact>
-    Public Sub J1_DefaultLogGoesToTempFolder()
+    Public Sub DefaultLogGoesToTempFolder()
         Dim text As String = "default " & Guid.NewGuid().ToString()
         Using log As New clsDayLog()
             Assert.Equal(Path.GetTempPath().TrimEnd(Path.DirectorySeparatorChar), log.FilePath)
@@ -39,7 +39,7 @@ Public Class DayLogTests
     End Sub
 
     <Fact>
-    Public Sub J2_FolderAndNameCreateTheDayFileWithHeader()
+    Public Sub FolderAndNameCreateTheDayFileWithHeader()
         Dim dir As String = NewFolder()
         Dim f As String = Path.Combine(dir, "App_" & Stamp(0) & ".LOG")
         Using log As New clsDayLog()
@@ -68,7 +68,7 @@ Public Class DayLogTests
     End Sub
 
     <Fact>
-    Public Sub J3_TypedEntries()
+    Public Sub TypedEntries()
         Dim dir As String = NewFolder()
         Dim longText As New String("a"c, 16385)
         Dim longError As New String("e"c, 16385)
@@ -88,7 +88,7 @@ Public Class DayLogTests
     End Sub
 
     <Fact>
-    Public Sub J4_OldFilesArePrunedOnFirstEntryAndDispose()
+    Public Sub OldFilesArePrunedOnFirstEntryAndDispose()
         Dim dir As String = NewFolder()
         Dim kept As String = OldFile(dir, "Daylog", 2)
         Dim old As String = OldFile(dir, "Daylog", 3)
@@ -109,7 +109,7 @@ Public Class DayLogTests
     End Sub
 
     <Fact>
-    Public Sub J5_DisabledWritingLeavesTheFileEmpty()
+    Public Sub DisabledWritingLeavesTheFileEmpty()
         Dim dir As String = NewFolder()
         Dim log As New clsDayLog()
         log.DisableLogWriting = True
@@ -121,7 +121,7 @@ Public Class DayLogTests
     End Sub
 
     <Fact>
-    Public Sub J6_EntriesGoToTraceWithPrefix()
+    Public Sub EntriesGoToTraceWithPrefix()
         Dim dir As String = NewFolder()
         Dim output As New StringWriter()
         Dim listener As New TextWriterTraceListener(output)
@@ -145,7 +145,7 @@ Public Class DayLogTests
     End Sub
 
     <Fact>
-    Public Sub J7_GenerateLogFileName()
+    Public Sub GenerateLogFileName()
         Assert.Equal("X_" & Stamp(0) & ".LOG", clsDayLog.GenerateLogFileName("X"))
     End Sub
 
